@@ -388,7 +388,7 @@ Module Module1
                     ' forward one month. For example, 4/12 becomes 3/31, then 4/30.
                     If enddateval.Day < 30 Then
                         enddateval = enddateval.AddDays(0 - enddateval.Day)
-                        enddateval = enddateval.AddMonths(1)
+                        enddateval = enddateval.AddDays(1).AddMonths(1).AddDays(-1)
                     End If
                     ' An end still before 1950 falls back to iMonth: the start is its first day
                     ' and the end is three months on. For example, iMonth 3/15 gives 3/1 to 6/15,

@@ -477,7 +477,7 @@ Module Module1
                                 ' Each expansion stops at the pattern end or the window end,
                                 ' whichever comes first, and keeps only dates inside
                                 ' iMonth..iMonthDown.
-                                Do Until curdate >= orecpattern.patternenddate Or curdate >= iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
                                     If curdate >= iMonth And curdate <= iMonthDown Then
                                         isexception = False
                                         ' Occurrences deleted from the series are recognised by an
@@ -520,8 +520,8 @@ Module Module1
                                         curdate = curdate.AddDays(-1)
                                     Loop
                                 End If
-                                Do Until curdate >= orecpattern.patternenddate Or curdate >= iMonthDown
-                                    Do While curdate.DayOfWeek <> DayOfWeek.Saturday
+                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
+                                    Do
                                         ' The strict > on patternstartdate keeps the first
                                         ' occurrence out, because the first pass already added it
                                         ' from the item's own start.
@@ -549,7 +549,8 @@ Module Module1
                                             End If
                                         End If
                                         curdate = curdate.AddDays(1)
-                                    Loop
+                                    Loop Until curdate.DayOfWeek = DayOfWeek.Sunday
+                                    curdate = curdate.AddDays(-1)
                                     ' The inner walk ends on Saturday. Rewinding to Sunday before
                                     ' adding interval*7 keeps each step on a week start; interval
                                     ' 2 moves from one Sunday to the Sunday two weeks later.
@@ -570,7 +571,7 @@ Module Module1
                                 ' Each monthly pass rewinds to the 1st and walks forward to
                                 ' dayofmonth, so every step lands on that day number.
                                 curdate = orecpattern.patternstartdate
-                                Do Until curdate >= orecpattern.patternenddate Or curdate >= iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
                                     Do While curdate.Day <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
@@ -608,7 +609,7 @@ Module Module1
                                 curdate = orecpattern.patternstartdate
                                 ' Each nth-weekday pass counts mask days from the 1st until the
                                 ' count reaches instance. instcount is reset after each month.
-                                Do Until curdate >= orecpattern.patternenddate Or curdate >= iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
                                     Do While curdate.Day <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
@@ -650,7 +651,7 @@ Module Module1
                                 curdate = orecpattern.patternstartdate
                                 ' Each yearly pass rewinds to 1 January, moves month by month to
                                 ' monthofyear, then day by day to dayofmonth.
-                                Do Until curdate >= orecpattern.patternenddate Or curdate >= iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
                                     Do While curdate.DayOfYear <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
@@ -693,7 +694,7 @@ Module Module1
                             Case 6
                                 instcount = 0
                                 curdate = orecpattern.patternstartdate
-                                Do Until curdate >= orecpattern.patternenddate Or curdate >= iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
                                     Do While curdate.DayOfYear <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop

@@ -180,6 +180,32 @@ Public Class ScheduleApplication
         Return Value(index, "outline", "1")
     End Function
 
+    ''' <summary>Loads a schedule file, in the text that keepscheduleopen writes.</summary>
+    Public Sub LoadSchedule(path As String)
+        Dim values As IDictionary(Of String, String) = settings
+        Dim current As ScheduleLine = Nothing
+        Dim key As String = Nothing
+        For Each row As String In IO.File.ReadAllLines(path)
+            Dim entry As String = row.Trim()
+            Dim equals As Integer = entry.IndexOf(" =")
+            If entry = "|" OrElse entry.StartsWith("| ") Then
+                values(key) &= vbCrLf & Mid(entry, 3)
+            ElseIf entry.StartsWith("line ") Then
+                current = Line(entry.Substring(5))
+                values = current.Values
+            ElseIf entry.StartsWith("symbol ") Then
+                Dim parts() As String = (entry.Substring(7) & " ").Split(New Char() {" "c}, 2)
+                Dim symbol As New Symbol With {.DateText = parts(0), .Arguments = parts(1).Trim()}
+                current.Symbols.Add(symbol)
+                values = symbol.Properties
+            ElseIf equals > 0 Then
+                key = entry.Substring(0, equals)
+                If key.StartsWith("setting ") Then key = key.Substring(8)
+                values(key) = Mid(entry, equals + 4)
+            End If
+        Next
+    End Sub
+
     ''' <summary>Writes the schedule to standard output.</summary>
     Public Sub keepscheduleopen()
         For Each entry In settings

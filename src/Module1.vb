@@ -95,14 +95,11 @@ Module Module1
             ' newcol reverses the 1 to 10 numbering, so "03" selects column 8. That column's text
             ' becomes the task subject.
             hasdelim = newcol(CInt(Left(cmdstr, 2)))
-            ' The rest is copied into rstr for GetObject, leaving out each quote character
-            ' together with the character after it.
+            ' The rest is copied into rstr for GetObject, leaving out the quote characters.
             rchararray = cmdstr.Substring(3).ToCharArray
-            For i = 1 To rchararray.Length
+            For i = 0 To rchararray.Length - 1
                 If rchararray(i) <> """" Then
                     rstr &= rchararray(i)
-                Else
-                    i += 1
                 End If
             Next
         Else
@@ -864,10 +861,11 @@ Module Module1
                     subjectstr &= celltext
                     startstr = .gettaskstartdate(itemidx)
                     endstr = .gettaskenddate(itemidx)
-                    ' Lines with neither date are skipped. A line with only an end date uses it
-                    ' for both start and due.
+                    ' Lines with neither date are skipped. A line with only one of the dates uses
+                    ' it for both start and due.
                     If startstr <> "" Or endstr <> "" Then
                         If startstr = "" Then startstr = endstr
+                        If endstr = "" Then endstr = startstr
                         pct = .getpercentcomplete(itemidx)
                         If pct < 0 Or pct > 100 Then pct = 0
                         onewtask = oOutlook.createitem(Outlook.OlItemType.olTaskItem)

@@ -9,10 +9,10 @@ Public Class ExportTests
         </outlook>
 
     ''' <summary>Runs opt5 on a schedule file of the given text; column 03 is column 8.</summary>
-    Private Shared Function Export(form As String, schedule As String, Optional store As XElement = Nothing) As ProgramRun
+    Private Shared Function Export(form As String, schedule As String, Optional store As XElement = Nothing, Optional quote As String = """") As ProgramRun
         Dim file = Path.GetTempFileName()
         IO.File.WriteAllText(file, schedule)
-        Return New ProgramRun(If(store, ProjectsStore), {"opt5", form, "03", """" & file & """"})
+        Return New ProgramRun(If(store, ProjectsStore), {"opt5", form, "03", quote & file & quote})
     End Function
 
     ''' <summary>Each task of the folder as subject, start, due and percent.</summary>
@@ -62,6 +62,18 @@ line 4
         ' The picked folder is the default Tasks folder itself, where the tasks stay.
         Assert.Equal({"Build : Foundation : Pour, 2027-03-02T00:00, 2027-03-05T00:00, 40",
                       "Build : Foundation : Cure, 2027-03-09T00:00, 2027-03-09T00:00, 0"}, Tasks(run, "Tasks"))
+        Assert.Equal({"OlExport"}, run.Boxes)
+    End Sub
+
+    <Fact>
+    Public Sub Opt5_takes_a_path_without_quotes_too()
+        Dim run = Export("x",
+"line 1
+  cell 8 = Pour
+  symbol 3/2/2027 2
+", quote:="")
+
+        Assert.Equal({"Pour, 2027-03-02T00:00, 2027-03-02T00:00, 0"}, Tasks(run, "Projects"))
         Assert.Equal({"OlExport"}, run.Boxes)
     End Sub
 

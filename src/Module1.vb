@@ -146,6 +146,9 @@ Module Module1
                         MsgBox(msgstr, MsgBoxStyle.Information, "Error")
                     End If
                 End If
+                ' The default folder is the same on every pass, so with /d the run ends after
+                ' the message.
+                If pickfolder Then Exit Sub
             Loop
 
             oMilestones = CreateObject("Milestones")

@@ -152,6 +152,20 @@ Public Class TaskImportTests
     End Sub
 
     <Fact>
+    Public Sub Slash_d_on_a_default_folder_without_tasks_shows_the_message_once_and_ends()
+        Dim store = <outlook>
+                        <folder name="Tasks" default="13">
+                            <appointment subject="Not a task" start="2027-03-02T09:00" end="2027-03-02T10:00"/>
+                        </folder>
+                    </outlook>
+
+        Dim run As New ProgramRun(store, {"/d", "opt2"})
+
+        Assert.Equal({"Error"}, run.Boxes)
+        Assert.Equal("", run.Output)
+    End Sub
+
+    <Fact>
     Public Sub A_cancelled_picker_ends_the_run_without_a_schedule()
         Dim run As New ProgramRun(<outlook><folder name="Jobs"><task subject="Never" duedate="2027-03-12"/></folder></outlook>, {"opt1"})
 

@@ -481,11 +481,11 @@ Module Module1
                                     If curdate >= iMonth And curdate <= iMonthDown Then
                                         isexception = False
                                         ' Occurrences deleted from the series are recognised by an
-                                        ' exception whose originaldate equals the candidate date
-                                        ' exactly.
+                                        ' exception whose originaldate falls on the candidate date;
+                                        ' its time of day is left out.
                                         For exidx = 1 To orecpattern.exceptions.count
                                             If orecpattern.exceptions.item(exidx).deleted = True Then
-                                                If curdate = orecpattern.exceptions.item(exidx).originaldate Then
+                                                If curdate = orecpattern.exceptions.item(exidx).originaldate.Date Then
                                                     isexception = True
                                                     Exit For
                                                 End If
@@ -534,7 +534,7 @@ Module Module1
                                                     isexception = False
                                                     For exidx = 1 To orecpattern.exceptions.count
                                                         If orecpattern.exceptions.item(exidx).deleted = True Then
-                                                            If curdate = orecpattern.exceptions.item(exidx).originaldate Then
+                                                            If curdate = orecpattern.exceptions.item(exidx).originaldate.Date Then
                                                                 isexception = True
                                                                 Exit For
                                                             End If
@@ -569,13 +569,14 @@ Module Module1
 
                             Case 2
                                 ' Each monthly pass rewinds to the 1st and walks forward to
-                                ' dayofmonth, so every step lands on that day number.
+                                ' dayofmonth, so every step lands on that day number, or on the
+                                ' last day of a month that is shorter.
                                 curdate = orecpattern.patternstartdate
                                 Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
                                     Do While curdate.Day <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
-                                    Do While curdate.Day <> orecpattern.dayofmonth
+                                    Do While curdate.Day <> Math.Min(orecpattern.dayofmonth, Date.DaysInMonth(curdate.Year, curdate.Month))
                                         curdate = curdate.AddDays(1)
                                     Loop
                                     If (curdate > orecpattern.patternstartdate) And (curdate <= orecpattern.patternenddate) Then
@@ -583,7 +584,7 @@ Module Module1
                                             isexception = False
                                             For exidx = 1 To orecpattern.exceptions.count
                                                 If orecpattern.exceptions.item(exidx).deleted = True Then
-                                                    If curdate = orecpattern.exceptions.item(exidx).originaldate Then
+                                                    If curdate = orecpattern.exceptions.item(exidx).originaldate.Date Then
                                                         isexception = True
                                                         Exit For
                                                     End If
@@ -617,15 +618,22 @@ Module Module1
                                         If bindays(curdate.DayOfWeek) And orecpattern.dayofweekmask Then instcount += 1
                                         ' For example, instance 2 with only the Tuesday bit set
                                         ' stops on the month's second Tuesday.
-                                        If instcount = orecpattern.instance Then Exit For
+                                        If instcount = orecpattern.instance And orecpattern.instance < 5 Then Exit For
                                         curdate = curdate.AddDays(1)
                                     Next
+                                    ' Instance 5 stands for the month's last match: the walk runs
+                                    ' on to the next month's 1st and steps back to it.
+                                    If orecpattern.instance = 5 And instcount > 0 Then
+                                        Do
+                                            curdate = curdate.AddDays(-1)
+                                        Loop Until bindays(curdate.DayOfWeek) And orecpattern.dayofweekmask
+                                    End If
                                     If (curdate > orecpattern.patternstartdate) And (curdate <= orecpattern.patternenddate) Then
                                         If curdate >= iMonth And curdate <= iMonthDown Then
                                             isexception = False
                                             For exidx = 1 To orecpattern.exceptions.count
                                                 If orecpattern.exceptions.item(exidx).deleted = True Then
-                                                    If curdate = orecpattern.exceptions.item(exidx).originaldate Then
+                                                    If curdate = orecpattern.exceptions.item(exidx).originaldate.Date Then
                                                         isexception = True
                                                         Exit For
                                                     End If
@@ -667,7 +675,7 @@ Module Module1
                                                 isexception = False
                                                 For exidx = 1 To orecpattern.exceptions.count
                                                     If orecpattern.exceptions.item(exidx).deleted = True Then
-                                                        If curdate = orecpattern.exceptions.item(exidx).originaldate Then
+                                                        If curdate = orecpattern.exceptions.item(exidx).originaldate.Date Then
                                                             isexception = True
                                                             Exit For
                                                         End If
@@ -703,15 +711,20 @@ Module Module1
                                     Loop
                                     For dayidx = 1 To Date.DaysInMonth(curdate.Year, curdate.Month)
                                         If bindays(curdate.DayOfWeek) And orecpattern.dayofweekmask Then instcount += 1
-                                        If instcount = orecpattern.instance Then Exit For
+                                        If instcount = orecpattern.instance And orecpattern.instance < 5 Then Exit For
                                         curdate = curdate.AddDays(1)
                                     Next
+                                    If orecpattern.instance = 5 And instcount > 0 Then
+                                        Do
+                                            curdate = curdate.AddDays(-1)
+                                        Loop Until bindays(curdate.DayOfWeek) And orecpattern.dayofweekmask
+                                    End If
                                     If (curdate > orecpattern.patternstartdate) And (curdate <= orecpattern.patternenddate) Then
                                         If curdate >= iMonth And curdate <= iMonthDown Then
                                             isexception = False
                                             For exidx = 1 To orecpattern.exceptions.count
                                                 If orecpattern.exceptions.item(exidx).deleted = True Then
-                                                    If curdate = orecpattern.exceptions.item(exidx).originaldate Then
+                                                    If curdate = orecpattern.exceptions.item(exidx).originaldate.Date Then
                                                         isexception = True
                                                         Exit For
                                                     End If

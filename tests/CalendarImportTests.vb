@@ -55,14 +55,20 @@ Public Class CalendarImportTests
 
     <Theory>
     <InlineData("<recurrence type='0' interval='2' patternstartdate='2027-03-29' patternenddate='2027-04-04'/>", "2027-03-29", "03/01/2027", "04/30/2027", "3/29/2027 3/31/2027 4/2/2027 4/4/2027")>
+    <InlineData("<recurrence type='0' interval='1' patternstartdate='2027-03-01' patternenddate='2027-03-03'>
+                     <exception originaldate='2027-03-02T09:00' deleted='true'/>
+                 </recurrence>", "2027-03-01", "03/01/2027", "03/31/2027", "3/1/2027 3/3/2027")>
     <InlineData("<recurrence type='1' interval='2' dayofweekmask='66' patternstartdate='2027-03-01' patternenddate='2027-04-30'/>", "2027-03-01", "03/01/2027", "03/20/2027", "3/1/2027 3/6/2027 3/15/2027 3/20/2027")>
     <InlineData("<recurrence type='2' interval='1' dayofmonth='15' patternstartdate='2027-01-15' patternenddate='2027-04-15'>
                      <exception originaldate='2027-02-15' deleted='true'/>
                      <exception originaldate='2027-03-15' deleted='false'/>
                  </recurrence>", "2027-01-15", "02/01/2027", "12/31/2027", "3/15/2027 4/15/2027")>
+    <InlineData("<recurrence type='2' interval='1' dayofmonth='31' patternstartdate='2027-01-31' patternenddate='2027-12-31'/>", "2027-01-31", "01/01/2027", "04/30/2027", "1/31/2027 2/28/2027 3/31/2027 4/30/2027")>
     <InlineData("<recurrence type='3' interval='1' dayofweekmask='4' instance='2' patternstartdate='2027-03-09' patternenddate='2027-12-31'/>", "2027-03-09", "03/01/2027", "04/30/2027", "3/9/2027 4/13/2027")>
+    <InlineData("<recurrence type='3' interval='1' dayofweekmask='32' instance='5' patternstartdate='2027-01-29' patternenddate='2027-12-31'/>", "2027-01-29", "01/01/2027", "03/31/2027", "1/29/2027 2/26/2027 3/26/2027")>
     <InlineData("<recurrence type='5' interval='12' monthofyear='3' dayofmonth='10' patternstartdate='2027-03-10' patternenddate='2030-12-31'/>", "2027-03-10", "03/01/2027", "03/10/2028", "3/10/2027 3/10/2028")>
     <InlineData("<recurrence type='6' interval='12' dayofweekmask='2' instance='1' monthofyear='3' patternstartdate='2027-03-01' patternenddate='2030-12-31'/>", "2027-03-01", "03/01/2027", "12/31/2028", "3/1/2027 3/6/2028")>
+    <InlineData("<recurrence type='6' interval='12' dayofweekmask='2' instance='5' monthofyear='5' patternstartdate='2027-05-31' patternenddate='2030-12-31'/>", "2027-05-31", "05/01/2027", "12/31/2029", "5/31/2027 5/29/2028 5/28/2029")>
     Public Sub Each_recurrence_type_keeps_the_occurrences_inside_the_window_and_the_pattern(recurrence As String, first As String, windowStart As String, windowEnd As String, expected As String)
         Dim store = CalendarStore(<appointment subject="Series" start=<%= first & "T09:00" %> end=<%= first & "T10:00" %>><%= XElement.Parse(recurrence) %></appointment>)
 

@@ -265,11 +265,13 @@ Module Module1
                             End If
 
                             ' Widens the range to the earliest start and latest due date seen,
-                            ' comparing by date only. An unset due date (year 4501) leaves the end.
+                            ' comparing by date only. A task without a due date (year 4501) counts
+                            ' its start as its end here.
                             If startval.Year < startdateval.Year Then startdateval = startval
                             If startval.Year = startdateval.Year And startval.Month < startdateval.Month Then startdateval = startval
                             If startval.Year = startdateval.Year And startval.Month = startdateval.Month And startval.Day < startdateval.Day Then startdateval = startval
-                            If duedateval.Year > enddateval.Year And duedateval.Year <> 4501 Then enddateval = duedateval
+                            If duedateval.Year = 4501 Then duedateval = startval
+                            If duedateval.Year > enddateval.Year Then enddateval = duedateval
                             If duedateval.Year = enddateval.Year And duedateval.Month > enddateval.Month Then enddateval = duedateval
                             If duedateval.Year = enddateval.Year And duedateval.Month = enddateval.Month And duedateval.Day > enddateval.Day Then enddateval = duedateval
                         End If

@@ -42,6 +42,7 @@ Module olimport
     Public Sub Olimport()
         ' Starts with two empty slots; the recurrence walk grows the array with ReDim Preserve.
         ReDim scheduledates(1)
+        loadtemp = 1
         On Error GoTo Errhandler
 
         sysfolder = getregistrysetting("sysfolder", "milestones")
@@ -97,11 +98,9 @@ Module olimport
             Dim fchars As Char()
             fchars = comstr.Substring(3).ToCharArray
             fname = ""
-            For n = 1 To fchars.Length
+            For n = 0 To fchars.Length - 1
                 If fchars(n) <> """" Then
                     fname = fname & fchars(n)
-                Else
-                    n = n + 1
                 End If
             Next
             ' Export jumps straight to olexportproc, skipping all import setup.
@@ -167,10 +166,12 @@ checkfolder:
                     typematch = typematch + 1
                 End If
             Next
-            ' With no items of the wanted class, the user is sent back to the folder choice.
+            ' With no items of the wanted class, the user is sent back to the folder choice. The
+            ' default folder does not change, so with /d the program ends after the message.
             If typematch = 0 Then
                 Dim msg3 As String = "No tasks were found in the chosen folder."
                 MsgBox(msg3, 64, "Error")
+                If defaultfolder = True Then End
                 GoTo pickfolder
             End If
         Else
@@ -183,6 +184,7 @@ checkfolder:
             If typematch = 0 Then
                 Dim msg4 As String = "No calendar appointments were found in the chosen folder."
                 MsgBox(msg4, 64, "Error")
+                If defaultfolder = True Then End
                 GoTo pickfolder
             End If
         End If
@@ -193,7 +195,6 @@ checkfolder:
             .Activate()
             loadtemp = 0
             templatefilename = Trim(sysfolder) & "olimport1"
-            loadtemp = 1
             .use20columns()
             .refresh()
             ' Only completed tasks use their own template and title.
@@ -214,6 +215,7 @@ checkfolder:
                 Case Else
                     loadtemplate3("olimport1")
             End Select
+            loadtemp = 1
 
             milesdate = .GetMilestonesDateFormatString
 
@@ -238,13 +240,14 @@ checkfolder:
 
             n = 1
 
-            For Each OlTask In olFolder.Items
+            For Each olitem As Object In olFolder.Items
 
                 slipcheck = False
                 slipvariance = False
                 skip = False
 
-                If OlTask.Class = Microsoft.Office.Interop.Outlook.OlObjectClass.olTask Then
+                If olitem.Class = Microsoft.Office.Interop.Outlook.OlObjectClass.olTask Then
+                    OlTask = olitem
 
                     olstart = OlTask.StartDate
                     olend = OlTask.DueDate
@@ -392,7 +395,7 @@ checkfolder:
                             End If
                         End If
                         'If task started and ended on different dates and completed in the date range between start and end
-                        If OlTask.DateCompleted > OlTask.StartDate And OlTask.DateCompleted < OlTask.DueDate Then
+                        If OlTask.DateCompleted >= OlTask.StartDate And OlTask.DateCompleted < OlTask.DueDate Then
                             .addsymbol(n, olstart2, 1, 1, 3)
                             .addsymbol(n, slip, 8, 4, 3)
                             .addsymbol(n, olend2, 2)
@@ -424,11 +427,13 @@ checkfolder:
                     End If
 
                     ' Tracks the earliest start and the latest due date by day, ignoring time.
-                    ' These set the schedule's date range.
+                    ' These set the schedule's date range; a task without a due date (year 4501)
+                    ' counts its start as its end here.
                     If olstart.Year < newstart.Year Then newstart = olstart
                     If olstart.Year = newstart.Year And olstart.Month < newstart.Month Then newstart = olstart
                     If olstart.Year = newstart.Year And olstart.Month = newstart.Month And olstart.Day < newstart.Day Then newstart = olstart
 
+                    If olend.Year = 4501 Then olend = olstart
                     If olend.Year > newend.Year Then newend = olend
                     If olend.Year = newend.Year And olend.Month > newend.Month Then newend = olend
                     If olend.Year = newend.Year And olend.Month = newend.Month And olend.Day > newend.Day Then newend = olend
@@ -465,9 +470,10 @@ calendarproc:
             .setcolumnproperty(13, "hidden", "yes")
             .Refresh()
             n = 1
-            For Each olappt In olFolder.Items
+            For Each olitem As Object In olFolder.Items
                 skip = False
-                If olappt.Class = Microsoft.Office.Interop.Outlook.OlObjectClass.olAppointment Then
+                If olitem.Class = Microsoft.Office.Interop.Outlook.OlObjectClass.olAppointment Then
+                    olappt = olitem
 
                     olstart = olappt.Start
                     olend = olappt.End
@@ -559,10 +565,11 @@ skipcalendar:
                 ' Moves newstart to the 1st of its month; the 17th goes back 16 days.
                 If newstart.Day > 1 Then newstart = newstart.AddDays(-(newstart.Day - 1))
                 ' Days 30 and 31 stay. Otherwise the date steps back to the last day of the
-                ' previous month and forward one month: 12 May becomes 30 April, then 30 May.
+                ' previous month and on to the last day of its own: 12 May becomes 30 April, then
+                ' 31 May.
                 If newend.Day < 30 Then
                     newend = newend.AddDays(-newend.Day)
-                    newend = newend.AddMonths(1)
+                    newend = newend.AddDays(1).AddMonths(1).AddDays(-1)
                 End If
                 ' A range ending before 1950 is rebuilt from userstart. The end is three months
                 ' later, stepped back to the previous month's last day when before the 30th. The
@@ -620,11 +627,14 @@ skipcalendar:
             End Select
             .setstartandenddates(a, b)
             If Outlookimportoption = "calendar" Then
-                For Each olappt In olFolder.Items
-                    teststr = olappt.Subject & vbCrLf
+                For Each olitem As Object In olFolder.Items
+                    teststr = olitem.Subject & vbCrLf
                     arraycount = 1
+                    ' Each series starts with an empty list, so no date of the one before is kept.
+                    ReDim scheduledates(1)
                     skip = False
-                    If olappt.Class = Microsoft.Office.Interop.Outlook.OlObjectClass.olAppointment Then
+                    If olitem.Class = Microsoft.Office.Interop.Outlook.OlObjectClass.olAppointment Then
+                        olappt = olitem
                         ' Only recurring appointments are expanded in this pass; single ones were
                         ' written by the first pass. A pattern ending before userstart or starting
                         ' after userend is skipped whole.
@@ -646,18 +656,18 @@ skipcalendar:
                                 loopdate = olpattern.PatternStartDate
                                 loopdate = loopdate.AddDays(olpattern.Interval)
                                 Do
-                                    ' The walk stops on the first date at or past PatternEndDate
-                                    ' or userend, so a date equal to either bound is not added.
-                                    If loopdate >= olpattern.PatternEndDate Or loopdate >= userend Then
+                                    ' The walk stops on the first date past PatternEndDate or
+                                    ' userend, so a date equal to either bound is still added.
+                                    If loopdate > olpattern.PatternEndDate Or loopdate > userend Then
                                         Exit Do
                                     End If
                                     If loopdate >= userstart And loopdate <= userend Then
-                                        ' Only an exception marked Deleted whose OriginalDate
-                                        ' equals loopdate exactly, time included, drops this date.
+                                        ' Only an exception marked Deleted whose OriginalDate falls
+                                        ' on loopdate, its time left out, drops this date.
                                         ' Exceptions that are not deleted do not affect the walk.
                                         For excindex As Integer = 1 To olpattern.Exceptions.Count
                                             If olpattern.Exceptions.Item(excindex).Deleted = True Then
-                                                If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate Then
+                                                If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate.Date Then
                                                     GoTo skipdate
                                                 End If
                                             End If
@@ -702,7 +712,7 @@ weeklooplabel:
                                 AndAlso (loopdate >= userstart And loopdate <= userend) Then
                                     For excindex As Integer = 1 To olpattern.Exceptions.Count
                                         If olpattern.Exceptions.Item(excindex).Deleted = True Then
-                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate Then
+                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate.Date Then
                                                 GoTo skipdate2
                                             End If
                                         End If
@@ -715,10 +725,11 @@ skipdate2:
                                 loopdate = loopdate.AddDays(1)
 quicklabelweek:
                                 ' Days advance one at a time and return to the test until loopdate
-                                ' reaches Saturday.
-                                If loopdate.DayOfWeek = DayOfWeek.Saturday = False Then
+                                ' passes Saturday; it then steps back to that Saturday.
+                                If loopdate.DayOfWeek = DayOfWeek.Sunday = False Then
                                     GoTo weeklooplabel
                                 End If
+                                loopdate = loopdate.AddDays(-1)
                                 ' At Saturday the date goes back to that week's Sunday before the
                                 ' jump, so each jump lands on a Sunday. With Interval 2 the next
                                 ' pass starts 14 days after this week's Sunday.
@@ -734,21 +745,22 @@ quicklabelweek:
                                     loopdate = loopdate.AddDays((olpattern.Interval * 7))
                                 End If
 daylabelweek:
-                                If Not (loopdate >= olpattern.PatternEndDate Or loopdate >= userend) Then
-                                    GoTo quicklabelweek
+                                If Not (loopdate > olpattern.PatternEndDate Or loopdate > userend) Then
+                                    GoTo weeklooplabel
                                 End If
                             Case 2 'rectype3
                                 loopdate = olpattern.PatternStartDate
                                 GoTo quick3bglabel
 quick3label:
                                 ' Each pass rewinds to the 1st of loopdate's month and then walks
-                                ' forward to DayOfMonth. With DayOfMonth 15, a loopdate on the
-                                ' 20th goes back to the 1st and then forward to the 15th.
+                                ' forward to DayOfMonth, or to the last day of a shorter month. With
+                                ' DayOfMonth 15, a loopdate on the 20th goes back to the 1st and then
+                                ' forward to the 15th.
                                 If loopdate.Day = 1 = False Then
                                     loopdate = loopdate.AddDays(-1)
                                     GoTo quick3label
                                 End If
-                                Do Until loopdate.Day = olpattern.DayOfMonth
+                                Do Until loopdate.Day = Math.Min(olpattern.DayOfMonth, DateTime.DaysInMonth(loopdate.Year, loopdate.Month))
                                     loopdate = loopdate.AddDays(1)
                                 Loop
                                 If loopdate > olpattern.PatternStartDate _
@@ -756,7 +768,7 @@ quick3label:
                                 AndAlso (loopdate >= userstart And loopdate <= userend) Then
                                     For excindex As Integer = 1 To olpattern.Exceptions.Count
                                         If olpattern.Exceptions.Item(excindex).Deleted = True Then
-                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate Then
+                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate.Date Then
                                                 GoTo skipdate3
                                             End If
                                         End If
@@ -775,7 +787,7 @@ skipdate3:
                                     loopdate = loopdate.AddMonths(olpattern.Interval)
                                 End If
 quick3bglabel:
-                                If Not (loopdate >= olpattern.PatternEndDate Or loopdate >= userend) Then
+                                If Not (loopdate > olpattern.PatternEndDate Or loopdate > userend) Then
                                     GoTo quick3label
                                 End If
                             Case 3 'rectype3alt
@@ -790,9 +802,9 @@ quick3altlabel:
                                 ' For the nth-weekday pattern, this counts days from the 1st whose
                                 ' bit is set in DayOfWeekMask and stops at the Instance-th match.
                                 ' With a Tuesday mask and Instance 2 it stops on the month's
-                                ' second Tuesday. With fewer matches than Instance, the For runs
-                                ' through the whole month and loopdate ends on the next month's
-                                ' 1st.
+                                ' second Tuesday. Instance 5 stands for the month's last match: the
+                                ' For runs through the whole month, loopdate ends on the next
+                                ' month's 1st and steps back to the last match.
                                 If loopdate.Day = 1 = False Then
                                     loopdate = loopdate.AddDays(-1)
                                     GoTo quick3altlabel
@@ -805,16 +817,21 @@ quick3altlabel:
                                     If (bindays(loopdate.DayOfWeek) And olpattern.DayOfWeekMask) <> 0 Then
                                         loopnth = loopnth + 1
                                     End If
-                                    If loopnth = olpattern.Instance Then
+                                    If loopnth = olpattern.Instance And olpattern.Instance < 5 Then
                                         Exit For
                                     End If
                                     loopdate = loopdate.AddDays(1)
                                 Next
+                                If olpattern.Instance = 5 And loopnth > 0 Then
+                                    Do
+                                        loopdate = loopdate.AddDays(-1)
+                                    Loop Until (bindays(loopdate.DayOfWeek) And olpattern.DayOfWeekMask) <> 0
+                                End If
                                 If loopdate > olpattern.PatternStartDate And loopdate <= olpattern.PatternEndDate _
                                 AndAlso (loopdate >= userstart And loopdate <= userend) Then
                                     For excindex As Integer = 1 To olpattern.Exceptions.Count
                                         If olpattern.Exceptions.Item(excindex).Deleted = True Then
-                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate Then
+                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate.Date Then
                                                 GoTo skipdate3alt
                                             End If
                                         End If
@@ -834,7 +851,7 @@ skipdate3alt:
                                 ' so it must go back to 0 before the next month is counted.
                                 loopnth = 0
 quick3altcheck:
-                                If Not (loopdate >= olpattern.PatternEndDate Or loopdate >= userend) Then
+                                If Not (loopdate > olpattern.PatternEndDate Or loopdate > userend) Then
                                     GoTo quick3altlabel
                                 End If
                             Case 5 'rectype4
@@ -861,7 +878,7 @@ quick4label:
                                 AndAlso (loopdate >= userstart And loopdate <= userend) Then
                                     For excindex As Integer = 1 To olpattern.Exceptions.Count
                                         If olpattern.Exceptions.Item(excindex).Deleted = True Then
-                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate Then
+                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate.Date Then
                                                 GoTo skipdate4
                                             End If
                                         End If
@@ -880,7 +897,7 @@ skipdate4:
                                     loopdate = loopdate.AddMonths(olpattern.Interval)
                                 End If
 daylabel4:
-                                If Not (loopdate >= olpattern.PatternEndDate Or loopdate >= userend) Then
+                                If Not (loopdate > olpattern.PatternEndDate Or loopdate > userend) Then
                                     GoTo quick4label
                                 End If
                             Case 6 'rectype5
@@ -902,16 +919,21 @@ quick5altlabel:
                                     If (bindays(loopdate.DayOfWeek) And olpattern.DayOfWeekMask) <> 0 Then
                                         loopnth = loopnth + 1
                                     End If
-                                    If loopnth = olpattern.Instance Then
+                                    If loopnth = olpattern.Instance And olpattern.Instance < 5 Then
                                         Exit For
                                     End If
                                     loopdate = loopdate.AddDays(1)
                                 Next
+                                If olpattern.Instance = 5 And loopnth > 0 Then
+                                    Do
+                                        loopdate = loopdate.AddDays(-1)
+                                    Loop Until (bindays(loopdate.DayOfWeek) And olpattern.DayOfWeekMask) <> 0
+                                End If
                                 If loopdate > olpattern.PatternStartDate And loopdate <= olpattern.PatternEndDate _
                                 AndAlso (loopdate >= userstart And loopdate <= userend) Then
                                     For excindex As Integer = 1 To olpattern.Exceptions.Count
                                         If olpattern.Exceptions.Item(excindex).Deleted = True Then
-                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate Then
+                                            If loopdate = olpattern.Exceptions.Item(excindex).OriginalDate.Date Then
                                                 GoTo skipdate5
                                             End If
                                         End If
@@ -931,7 +953,7 @@ skipdate5:
                                 ' at 0.
                                 loopnth = 0
 quick5check:
-                                If Not (loopdate >= olpattern.PatternEndDate Or loopdate >= userend) Then
+                                If Not (loopdate > olpattern.PatternEndDate Or loopdate > userend) Then
                                     GoTo quick5altlabel
                                 End If
                         End Select
@@ -1088,7 +1110,8 @@ skipemptyline:
                     strings = strings + lastcell
                     Dim startstring As String = .gettaskstartdate(x)
                     Dim endstring As String = .gettaskenddate(x)
-                    ' A missing start takes the end date; a line with neither date is skipped.
+                    ' A missing start takes the end date and a missing end the start date; a line
+                    ' with neither date is skipped.
                     If startstring = "" Then
                         If endstring = "" Then
                             GoTo skipemptyline1
@@ -1096,6 +1119,7 @@ skipemptyline:
                             startstring = endstring
                         End If
                     End If
+                    If endstring = "" Then endstring = startstring
                     Dim summarypercent As Integer = .getpercentcomplete(x)
                     If summarypercent < 0 Or summarypercent > 100 Then summarypercent = 0
                     Dim newtask As Object = ol.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olTaskItem)
@@ -1225,11 +1249,9 @@ Errhandler:
         Dim fchars As Char()
         fchars = comstr.Substring(3).ToCharArray
         fname = ""
-        For n = 1 To fchars.Length
+        For n = 0 To fchars.Length - 1
             If fchars(n) <> """" Then
                 fname = fname & fchars(n)
-            Else
-                n = n + 1
             End If
         Next
 
@@ -1296,6 +1318,7 @@ skipemptyline:
                             startstring = endstring
                         End If
                     End If
+                    If endstring = "" Then endstring = startstring
                     Dim summarypercent As Integer = .getpercentcomplete(x)
                     If summarypercent < 0 Or summarypercent > 100 Then summarypercent = 0
                     Dim newtask As Object = ol.CreateItem(Microsoft.Office.Interop.Outlook.OlItemType.olTaskItem)

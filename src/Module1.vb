@@ -27,14 +27,14 @@ Module Module1
         Dim onamespace As Object
         Dim startval As Date
         Dim oTask As Object
-        Dim singlerec, weekrec, monthrec, doymrec As Boolean
+        Dim completedonly, pendingonly, onorafterdate, calendarimport As Boolean
         Dim pctcomplete As Integer
         Dim refreshcount As Integer = 1
         ' strInfo collects the occurrence dates of one recurring appointment. It starts empty so
         ' the first ReDim Preserve sets its length.
         Dim strInfo() As Date = New Date() {}
 
-        singlerec = False : weekrec = False : monthrec = False : doymrec = False : pickfolder = False
+        completedonly = False : pendingonly = False : onorafterdate = False : calendarimport = False : pickfolder = False
 
         Dim skipitem As Boolean
         Dim calobj As Boolean = False
@@ -51,10 +51,10 @@ Module Module1
             cmdstr = cmdstr.Substring(3)
         End If
 
-        If Left(cmdstr, 4) = "opt1" Then singlerec = True
-        If Left(cmdstr, 4) = "opt2" Then weekrec = True
+        If Left(cmdstr, 4) = "opt1" Then completedonly = True
+        If Left(cmdstr, 4) = "opt2" Then pendingonly = True
         If Left(cmdstr, 4) = "opt3" Then
-            monthrec = True
+            onorafterdate = True
             ' opt3 takes the last 10 characters as the earliest date to import. The implicit
             ' String to Date conversion follows the current culture.
             iMonth = Right(cmdstr, 10)
@@ -69,7 +69,7 @@ Module Module1
             istr = Right(cmdstr, 21)
             iMonth = Left(istr, 10)
             iMonthDown = Right(istr, 10)
-            doymrec = True
+            calendarimport = True
         End If
 
         Dim sstr As String
@@ -114,15 +114,15 @@ Module Module1
                 If Not pickfolder Then
                     ofolder = onamespace.pickfolder
                 Else
-                    If Not doymrec Then ofolder = onamespace.getdefaultfolder(13)
-                    If doymrec Then ofolder = onamespace.getdefaultfolder(9)
+                    If Not calendarimport Then ofolder = onamespace.getdefaultfolder(13)
+                    If calendarimport Then ofolder = onamespace.getdefaultfolder(9)
                 End If
 
                 If ofolder.items.count < 1 Then
                     msgstr = "The selected folder contains no items."
                     MsgBox(msgstr, MsgBoxStyle.Information, "Error")
                 Else
-                    If Not doymrec Then
+                    If Not calendarimport Then
                         itemcount = 0
                         For itemidx = 1 To ofolder.items.count
                             ' Class 48 marks a task item. Other item kinds in the folder are
@@ -177,7 +177,7 @@ Module Module1
                         enddateval = CDate("1900/1/1")
                 End Select
 
-                If Not doymrec Then
+                If Not calendarimport Then
                     .setstatusmessage("Importing Tasks...")
                     i = 1
                     For Each oTask In ofolder.Items
@@ -187,18 +187,18 @@ Module Module1
                         duedateval = oTask.duedate
                         ' opt1 keeps only completed tasks (status 2 and 100 percent). opt2 keeps
                         ' only tasks that are neither.
-                        If singlerec Then
+                        If completedonly Then
                             If oTask.status <> 2 Then skipitem = True
                             If oTask.percentcomplete <> 100 Then skipitem = True
                         End If
-                        If weekrec Then
+                        If pendingonly Then
                             If oTask.status = 2 Then skipitem = True
                             If oTask.percentcomplete = 100 Then skipitem = True
                         End If
                         ' opt3 drops tasks that start before iMonth, using the due date when the
                         ' start is unset (year 4501, Outlook's "None" date). The year/month/day
                         ' chain compares dates only, ignoring time of day.
-                        If monthrec Then
+                        If onorafterdate Then
                             If startval.Year = "4501" Then
                                 If duedateval.Year < iMonth.Year Then skipitem = True
                                 If duedateval.Year = iMonth.Year And duedateval.Month < iMonth.Month Then skipitem = True
@@ -249,7 +249,7 @@ Module Module1
                             ' 1. With both dates the notes go on symbol 2, the due date.
                             If oTask.startdate.year = 4501 Then
                                 .addsymbol(i, enddatesym, 2)
-                                If singlerec Then
+                                If completedonly Then
                                     .setsymbolproperty(i, 1, "symbolnotes", "Owner: " & oTask.owner & vbCrLf & "Total Work: " & oTask.totalwork & vbCrLf & "Actual Work: " & oTask.actualwork & vbCrLf & "Billing Info: " & oTask.billinginformation & vbCrLf)
                                 Else
                                     .setsymbolproperty(i, 1, "symbolnotes", "Owner: " & oTask.owner & vbCrLf)
@@ -257,7 +257,7 @@ Module Module1
                             Else
                                 .addsymbol(i, startdatesym, 1, 1, 2)
                                 .addsymbol(i, enddatesym, 2)
-                                If singlerec Then
+                                If completedonly Then
                                     .setsymbolproperty(i, 2, "symbolnotes", "Owner: " & oTask.owner & vbCrLf & "Total Work: " & oTask.totalwork & vbCrLf & "Actual Work: " & oTask.actualwork & vbCrLf & "Billing Info: " & oTask.billinginformation & vbCrLf)
                                 Else
                                     .setsymbolproperty(i, 2, "symbolnotes", "Owner: " & oTask.owner & vbCrLf)
@@ -367,7 +367,7 @@ Module Module1
                     enddateval = iMonthDown
                 End If
 
-                If Not doymrec Then
+                If Not calendarimport Then
                     ' No due date was seen (the 1900 sentinel is unchanged), so the end becomes
                     ' two months after the application's current date.
                     If enddateval.Year = 1900 Then
@@ -404,7 +404,7 @@ Module Module1
                     End If
                 End If
 
-                If doymrec Then
+                If calendarimport Then
                     ' Heading detail follows the day-of-year span: under 2 days hourly, under 15
                     ' or under 80 daily, under 180 weekly. For example, 3/1 to 3/10 (9 days) gets
                     ' daily headings.
@@ -449,7 +449,7 @@ Module Module1
 
                 ' The second pass expands recurring appointments only. Series that end before the
                 ' window or start after it are skipped.
-                If doymrec Then
+                If calendarimport Then
                     For Each oAppt In ofolder.items
                         ' Array.Clear zeroes the previous series' dates but keeps the array
                         ' length. Stale slots then read as Nothing and are skipped when lines are
@@ -812,7 +812,7 @@ Module Module1
                 ' The time and year settings for smart columns apply only to calendar import.
                 .refresh()
                 .sorttasksbycolumn(1, 3, 3, 0, 0, 0, 0)
-                If doymrec Then
+                If calendarimport Then
                     .setmiscproperty("hidetimeinsmartcols", 0)
                     .setmiscproperty("hideyearsinsmartcols", 1)
                 End If

@@ -14,7 +14,7 @@ Module Module1
         Dim enddatesym As String
         Dim ofolder, orecpattern As Object
         Dim startdatesym As String
-        Dim iMonthDown, iMonth As Date
+        Dim userend, userstart As Date
         Dim recurcount As Integer
         Dim cmdstr As String
         Dim pickfolder As Boolean
@@ -57,18 +57,18 @@ Module Module1
             onorafterdate = True
             ' opt3 takes the last 10 characters as the earliest date to import. The implicit
             ' String to Date conversion follows the current culture.
-            iMonth = Right(cmdstr, 10)
+            userstart = Right(cmdstr, 10)
         End If
 
         Dim itemcount, itemidx, hasdelim As Integer
-        Dim istr As Object
+        Dim datesstr As Object
         If Left(cmdstr, 4) = "opt4" Then
             ' opt4 reads the last 21 characters as two 10-character dates with one separator
-            ' between. The first is the window start (iMonth) and the second the window end
-            ' (iMonthDown).
-            istr = Right(cmdstr, 21)
-            iMonth = Left(istr, 10)
-            iMonthDown = Right(istr, 10)
+            ' between. The first is the window start (userstart) and the second the window end
+            ' (userend).
+            datesstr = Right(cmdstr, 21)
+            userstart = Left(datesstr, 10)
+            userend = Right(datesstr, 10)
             calendarimport = True
         End If
 
@@ -195,19 +195,19 @@ Module Module1
                             If oTask.status = 2 Then skipitem = True
                             If oTask.percentcomplete = 100 Then skipitem = True
                         End If
-                        ' opt3 drops tasks that start before iMonth, using the due date when the
+                        ' opt3 drops tasks that start before userstart, using the due date when the
                         ' start is unset (year 4501, Outlook's "None" date). The year/month/day
                         ' chain compares dates only, ignoring time of day.
                         If onorafterdate Then
                             If startval.Year = "4501" Then
-                                If duedateval.Year < iMonth.Year Then skipitem = True
-                                If duedateval.Year = iMonth.Year And duedateval.Month < iMonth.Month Then skipitem = True
-                                If duedateval.Year = iMonth.Year And duedateval.Month = iMonth.Month And duedateval.Day < iMonth.Day Then skipitem = True
+                                If duedateval.Year < userstart.Year Then skipitem = True
+                                If duedateval.Year = userstart.Year And duedateval.Month < userstart.Month Then skipitem = True
+                                If duedateval.Year = userstart.Year And duedateval.Month = userstart.Month And duedateval.Day < userstart.Day Then skipitem = True
                             End If
                             If startval.Year <> "4501" Then
-                                If startval.Year < iMonth.Year Then skipitem = True
-                                If startval.Year = iMonth.Year And startval.Month < iMonth.Month Then skipitem = True
-                                If startval.Year = iMonth.Year And startval.Month = iMonth.Month And startval.Day < iMonth.Day Then skipitem = True
+                                If startval.Year < userstart.Year Then skipitem = True
+                                If startval.Year = userstart.Year And startval.Month < userstart.Month Then skipitem = True
+                                If startval.Year = userstart.Year And startval.Month = userstart.Month And startval.Day < userstart.Day Then skipitem = True
                             End If
                         End If
                         If skipitem Then Continue For
@@ -302,19 +302,19 @@ Module Module1
                     .refresh()
                     i = 1
                     ' The first pass adds every appointment whose own start and end fall inside
-                    ' iMonth..iMonthDown by date. Later occurrences of a series are added in the
+                    ' userstart..userend by date. Later occurrences of a series are added in the
                     ' expansion pass below.
                     For Each oAppt In ofolder.items
                         skipitem = False
                         If oAppt.[class] <> 26 Then Continue For
                         startval = oAppt.start
                         duedateval = oAppt.[end]
-                        If startval.Year < iMonth.Year Then skipitem = True
-                        If startval.Year = iMonth.Year And startval.Month < iMonth.Month Then skipitem = True
-                        If startval.Year = iMonth.Year And startval.Month = iMonth.Month And startval.Day < iMonth.Day Then skipitem = True
-                        If duedateval.Year > iMonthDown.Year Then skipitem = True
-                        If duedateval.Year = iMonthDown.Year And duedateval.Month > iMonthDown.Month Then skipitem = True
-                        If duedateval.Year = iMonthDown.Year And duedateval.Month = iMonthDown.Month And duedateval.Day > iMonthDown.Day Then skipitem = True
+                        If startval.Year < userstart.Year Then skipitem = True
+                        If startval.Year = userstart.Year And startval.Month < userstart.Month Then skipitem = True
+                        If startval.Year = userstart.Year And startval.Month = userstart.Month And startval.Day < userstart.Day Then skipitem = True
+                        If duedateval.Year > userend.Year Then skipitem = True
+                        If duedateval.Year = userend.Year And duedateval.Month > userend.Month Then skipitem = True
+                        If duedateval.Year = userend.Year And duedateval.Month = userend.Month And duedateval.Day > userend.Day Then skipitem = True
                         If skipitem Then Continue For
 
                         ' A location, when present, is appended in parentheses, for example
@@ -363,8 +363,8 @@ Module Module1
                         i += 1
                     Next
                     ' For calendar import the schedule range is exactly the requested window.
-                    startdateval = iMonth
-                    enddateval = iMonthDown
+                    startdateval = userstart
+                    enddateval = userend
                 End If
 
                 If Not calendarimport Then
@@ -392,14 +392,14 @@ Module Module1
                         enddateval = enddateval.AddDays(0 - enddateval.Day)
                         enddateval = enddateval.AddDays(1).AddMonths(1).AddDays(-1)
                     End If
-                    ' An end still before 1950 falls back to iMonth: the start is its first day
-                    ' and the end is three months on. For example, iMonth 3/15 gives 3/1 to 6/15,
+                    ' An end still before 1950 falls back to userstart: the start is its first day
+                    ' and the end is three months on. For example, userstart 3/15 gives 3/1 to 6/15,
                     ' then 5/31.
                     If enddateval.Year < 1950 Then
-                        enddateval = iMonth
+                        enddateval = userstart
                         enddateval = enddateval.AddMonths(3)
                         If enddateval.Day < 30 Then enddateval = enddateval.AddDays(0 - enddateval.Day)
-                        startdateval = iMonth
+                        startdateval = userstart
                         If startdateval.Day > 1 Then startdateval = startdateval.AddDays(0 - (startdateval.Day - 1))
                     End If
                 End If
@@ -460,8 +460,8 @@ Module Module1
                         If oAppt.[class] <> 26 Then Continue For
                         If oAppt.isrecurring = True Then
                             orecpattern = oAppt.GetRecurrencePattern
-                            If orecpattern.patternenddate < iMonth Then skipitem = True
-                            If orecpattern.patternstartdate > iMonthDown Then skipitem = True
+                            If orecpattern.patternenddate < userstart Then skipitem = True
+                            If orecpattern.patternstartdate > userend Then skipitem = True
                         Else
                             skipitem = True
                         End If
@@ -478,9 +478,9 @@ Module Module1
                                 curdate = curdate.AddDays(orecpattern.interval)
                                 ' Each expansion stops at the pattern end or the window end,
                                 ' whichever comes first, and keeps only dates inside
-                                ' iMonth..iMonthDown.
-                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
-                                    If curdate >= iMonth And curdate <= iMonthDown Then
+                                ' userstart..userend.
+                                Do Until curdate > orecpattern.patternenddate Or curdate > userend
+                                    If curdate >= userstart And curdate <= userend Then
                                         isexception = False
                                         ' Occurrences deleted from the series are recognised by an
                                         ' exception whose originaldate falls on the candidate date;
@@ -522,7 +522,7 @@ Module Module1
                                         curdate = curdate.AddDays(-1)
                                     Loop
                                 End If
-                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > userend
                                     Do
                                         ' The strict > on patternstartdate keeps the first
                                         ' occurrence out, because the first pass already added it
@@ -532,7 +532,7 @@ Module Module1
                                             ' (Wednesday, 3, gives 8). The And with dayofweekmask
                                             ' is nonzero when that day is in the pattern.
                                             If bindays(curdate.DayOfWeek) And orecpattern.dayofweekmask Then
-                                                If curdate >= iMonth And curdate <= iMonthDown Then
+                                                If curdate >= userstart And curdate <= userend Then
                                                     isexception = False
                                                     For exidx = 1 To orecpattern.exceptions.count
                                                         If orecpattern.exceptions.item(exidx).deleted = True Then
@@ -574,7 +574,7 @@ Module Module1
                                 ' dayofmonth, so every step lands on that day number, or on the
                                 ' last day of a month that is shorter.
                                 curdate = orecpattern.patternstartdate
-                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > userend
                                     Do While curdate.Day <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
@@ -582,7 +582,7 @@ Module Module1
                                         curdate = curdate.AddDays(1)
                                     Loop
                                     If (curdate > orecpattern.patternstartdate) And (curdate <= orecpattern.patternenddate) Then
-                                        If curdate >= iMonth And curdate <= iMonthDown Then
+                                        If curdate >= userstart And curdate <= userend Then
                                             isexception = False
                                             For exidx = 1 To orecpattern.exceptions.count
                                                 If orecpattern.exceptions.item(exidx).deleted = True Then
@@ -612,7 +612,7 @@ Module Module1
                                 curdate = orecpattern.patternstartdate
                                 ' Each nth-weekday pass counts mask days from the 1st until the
                                 ' count reaches instance. instcount is reset after each month.
-                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > userend
                                     Do While curdate.Day <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
@@ -631,7 +631,7 @@ Module Module1
                                         Loop Until bindays(curdate.DayOfWeek) And orecpattern.dayofweekmask
                                     End If
                                     If (curdate > orecpattern.patternstartdate) And (curdate <= orecpattern.patternenddate) Then
-                                        If curdate >= iMonth And curdate <= iMonthDown Then
+                                        If curdate >= userstart And curdate <= userend Then
                                             isexception = False
                                             For exidx = 1 To orecpattern.exceptions.count
                                                 If orecpattern.exceptions.item(exidx).deleted = True Then
@@ -661,7 +661,7 @@ Module Module1
                                 curdate = orecpattern.patternstartdate
                                 ' Each yearly pass rewinds to 1 January, moves month by month to
                                 ' monthofyear, then day by day to dayofmonth.
-                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > userend
                                     Do While curdate.DayOfYear <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
@@ -673,7 +673,7 @@ Module Module1
                                     Loop
                                     If (curdate.Month = orecpattern.monthofyear) And (curdate.Day = orecpattern.dayofmonth) Then
                                         If (curdate > orecpattern.patternstartdate) And (curdate <= orecpattern.patternenddate) Then
-                                            If curdate >= iMonth And curdate <= iMonthDown Then
+                                            If curdate >= userstart And curdate <= userend Then
                                                 isexception = False
                                                 For exidx = 1 To orecpattern.exceptions.count
                                                     If orecpattern.exceptions.item(exidx).deleted = True Then
@@ -704,7 +704,7 @@ Module Module1
                             Case 6
                                 instcount = 0
                                 curdate = orecpattern.patternstartdate
-                                Do Until curdate > orecpattern.patternenddate Or curdate > iMonthDown
+                                Do Until curdate > orecpattern.patternenddate Or curdate > userend
                                     Do While curdate.DayOfYear <> 1
                                         curdate = curdate.AddDays(-1)
                                     Loop
@@ -722,7 +722,7 @@ Module Module1
                                         Loop Until bindays(curdate.DayOfWeek) And orecpattern.dayofweekmask
                                     End If
                                     If (curdate > orecpattern.patternstartdate) And (curdate <= orecpattern.patternenddate) Then
-                                        If curdate >= iMonth And curdate <= iMonthDown Then
+                                        If curdate >= userstart And curdate <= userend Then
                                             isexception = False
                                             For exidx = 1 To orecpattern.exceptions.count
                                                 If orecpattern.exceptions.item(exidx).deleted = True Then

@@ -9,7 +9,7 @@ Module Module1
 
     Sub main()
 
-        Dim startdatestr, enddatestr, rstr As String
+        Dim startdatestr, enddatestr, schedulepath As String
         Dim enddateval, startdateval As Date
         Dim enddatesym As String
         Dim ofolder, orecpattern As Object
@@ -37,7 +37,7 @@ Module Module1
         completedonly = False : pendingonly = False : onorafterdate = False : calendarimport = False : pickfolder = False
 
         Dim skipitem As Boolean
-        Dim calobj As Boolean = False
+        Dim summary As Boolean = False
 
         ' Every run-time error, including a cancelled folder picker, ends up in errhandler.
         On Error GoTo errhandler
@@ -60,7 +60,7 @@ Module Module1
             userstart = Right(cmdstr, 10)
         End If
 
-        Dim itemcount, itemidx, hasdelim As Integer
+        Dim itemcount, itemidx, subjectcol As Integer
         Dim datesstr As Object
         If Left(cmdstr, 4) = "opt4" Then
             ' opt4 reads the last 21 characters as two 10-character dates with one separator
@@ -72,8 +72,8 @@ Module Module1
             calendarimport = True
         End If
 
-        Dim sstr As String
-        Dim rchararray As Char()
+        Dim summarychar As String
+        Dim pathchars As Char()
         Dim msgstr As String
         Dim enddaystr, endmonthstr, endyearstr, startdaystr, startmonthstr, startyearstr As String
         Dim exidx, dayidx, instcount, dateidx As Integer
@@ -86,20 +86,20 @@ Module Module1
         Dim outlinelevel, levelidx As Integer
 
         ' Export mode. After "opt5" and a separator, one character picks the branch (S or s sets
-        ' calobj). A two-digit column number and a separator then come before the schedule path.
+        ' summary). A two-digit column number and a separator then come before the schedule path.
         If Left(cmdstr, 4) = "opt5" Then
             cmdstr = cmdstr.Substring(5)
-            sstr = Left(cmdstr, 1)
-            If UCase(sstr) = "S" Then calobj = True
+            summarychar = Left(cmdstr, 1)
+            If UCase(summarychar) = "S" Then summary = True
             cmdstr = cmdstr.Substring(2)
             ' newcol reverses the 1 to 10 numbering, so "03" selects column 8. That column's text
             ' becomes the task subject.
-            hasdelim = newcol(CInt(Left(cmdstr, 2)))
-            ' The rest is copied into rstr for GetObject, leaving out the quote characters.
-            rchararray = cmdstr.Substring(3).ToCharArray
-            For i = 0 To rchararray.Length - 1
-                If rchararray(i) <> """" Then
-                    rstr &= rchararray(i)
+            subjectcol = newcol(CInt(Left(cmdstr, 2)))
+            ' The rest is copied into schedulepath for GetObject, leaving out the quote characters.
+            pathchars = cmdstr.Substring(3).ToCharArray
+            For i = 0 To pathchars.Length - 1
+                If pathchars(i) <> """" Then
+                    schedulepath &= pathchars(i)
                 End If
             Next
         Else
@@ -830,15 +830,15 @@ Module Module1
         ' The export destination is always chosen by the user.
         ofolder = onamespace.pickfolder
         ' GetObject binds to the schedule named by the command-line path.
-        oMilestones = GetObject(rstr)
+        oMilestones = GetObject(schedulepath)
         With oMilestones
             .use20columns()
             .refresh()
             .setstatusmessage("Initializing...")
             numlines = .getnumberoflines
             ' Without S, each line with at least one symbol becomes one task named from column
-            ' hasdelim.
-            If Not calobj Then
+            ' subjectcol.
+            If Not summary Then
                 For itemidx = 1 To numlines
                     numsymbols = .getnumberofsymbolsinlinestring(itemidx)
                     If numsymbols = 0 Then
@@ -849,7 +849,7 @@ Module Module1
                         ' Percent values outside 0..100 are written as 0.
                         If pct < 0 Or pct > 100 Then pct = 0
                         onewtask = oOutlook.createitem(Outlook.OlItemType.olTaskItem)
-                        onewtask.subject = .getcelltext(itemidx, hasdelim)
+                        onewtask.subject = .getcelltext(itemidx, subjectcol)
                         onewtask.percentcomplete = pct
                         onewtask.startdate = taskstart
                         onewtask.duedate = taskend
@@ -863,7 +863,7 @@ Module Module1
                     End If
                     .setstatusmessage("Reading Task: " & itemidx)
                 Next
-            ElseIf calobj Then
+            ElseIf summary Then
                 ' With S, the subject includes the text of the enclosing outline levels. levelstr
                 ' keeps the latest text seen at each level from 0 to 19, so a level 3 line "Pour"
                 ' under "Build" and "Foundation" becomes "Build : Foundation : Pour".
@@ -871,8 +871,8 @@ Module Module1
                 For itemidx = 1 To numlines
                     subjectstr = ""
                     outlinelevel = .getoutlinelevelstring(itemidx)
-                    levelstr(outlinelevel) = .getcelltext(itemidx, hasdelim)
-                    celltext = .getcelltext(itemidx, hasdelim)
+                    levelstr(outlinelevel) = .getcelltext(itemidx, subjectcol)
+                    celltext = .getcelltext(itemidx, subjectcol)
                     For levelidx = 1 To outlinelevel - 1
                         subjectstr = subjectstr & levelstr(levelidx) & " : "
                     Next

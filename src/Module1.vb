@@ -30,9 +30,9 @@ Module Module1
         Dim completedonly, pendingonly, onorafterdate, calendarimport As Boolean
         Dim pctcomplete As Integer
         Dim refreshcount As Integer = 1
-        ' strInfo collects the occurrence dates of one recurring appointment. It starts empty so
+        ' occurrencedates collects the dates of one recurring appointment. It starts empty so
         ' the first ReDim Preserve sets its length.
-        Dim strInfo() As Date = New Date() {}
+        Dim occurrencedates() As Date = New Date() {}
 
         completedonly = False : pendingonly = False : onorafterdate = False : calendarimport = False : pickfolder = False
 
@@ -454,7 +454,7 @@ Module Module1
                         ' Array.Clear zeroes the previous series' dates but keeps the array
                         ' length. Stale slots then read as Nothing and are skipped when lines are
                         ' written.
-                        Array.Clear(strInfo, 0, strInfo.Length)
+                        Array.Clear(occurrencedates, 0, occurrencedates.Length)
                         recurcount = 1
                         skipitem = False
                         If oAppt.[class] <> 26 Then Continue For
@@ -498,8 +498,8 @@ Module Module1
                                             ' slot longer than the dates stored. For example,
                                             ' after two dates it has three slots, and the last
                                             ' stays Nothing until the next date fills it.
-                                            ReDim Preserve strInfo(recurcount)
-                                            strInfo(recurcount - 1) = curdate
+                                            ReDim Preserve occurrencedates(recurcount)
+                                            occurrencedates(recurcount - 1) = curdate
                                             recurcount += 1
                                         End If
                                     End If
@@ -543,8 +543,8 @@ Module Module1
                                                         End If
                                                     Next
                                                     If Not isexception Then
-                                                        ReDim Preserve strInfo(recurcount)
-                                                        strInfo(recurcount - 1) = curdate
+                                                        ReDim Preserve occurrencedates(recurcount)
+                                                        occurrencedates(recurcount - 1) = curdate
                                                         recurcount += 1
                                                     End If
                                                 End If
@@ -593,8 +593,8 @@ Module Module1
                                                 End If
                                             Next
                                             If Not isexception Then
-                                                ReDim Preserve strInfo(recurcount)
-                                                strInfo(recurcount - 1) = curdate
+                                                ReDim Preserve occurrencedates(recurcount)
+                                                occurrencedates(recurcount - 1) = curdate
                                                 recurcount += 1
                                             End If
                                         End If
@@ -642,8 +642,8 @@ Module Module1
                                                 End If
                                             Next
                                             If Not isexception Then
-                                                ReDim Preserve strInfo(recurcount)
-                                                strInfo(recurcount - 1) = curdate
+                                                ReDim Preserve occurrencedates(recurcount)
+                                                occurrencedates(recurcount - 1) = curdate
                                                 recurcount += 1
                                             End If
                                         End If
@@ -684,8 +684,8 @@ Module Module1
                                                     End If
                                                 Next
                                                 If Not isexception Then
-                                                    ReDim Preserve strInfo(recurcount)
-                                                    strInfo(recurcount - 1) = curdate
+                                                    ReDim Preserve occurrencedates(recurcount)
+                                                    occurrencedates(recurcount - 1) = curdate
                                                     recurcount += 1
                                                 End If
                                             End If
@@ -733,8 +733,8 @@ Module Module1
                                                 End If
                                             Next
                                             If Not isexception Then
-                                                ReDim Preserve strInfo(recurcount)
-                                                strInfo(recurcount - 1) = curdate
+                                                ReDim Preserve occurrencedates(recurcount)
+                                                occurrencedates(recurcount - 1) = curdate
                                                 recurcount += 1
                                             End If
                                         End If
@@ -750,10 +750,10 @@ Module Module1
                         End Select
 
                         ' Each kept date gets its own schedule line after the last used line.
-                        If strInfo.Length > 0 Then
+                        If occurrencedates.Length > 0 Then
                             i = .getlastusedline + 1
-                            For dateidx = 0 To strInfo.Length - 1
-                                If strInfo(dateidx) <> Nothing Then
+                            For dateidx = 0 To occurrencedates.Length - 1
+                                If occurrencedates(dateidx) <> Nothing Then
                                     If oAppt.location = "" Then
                                         .PutCell(i, 4, oAppt.subject)
                                     Else
@@ -762,13 +762,13 @@ Module Module1
                                     ' The end symbol is the occurrence date plus the series
                                     ' duration in minutes. A duration of 1,500 minutes puts the
                                     ' end symbol on the next day.
-                                    apptend = strInfo(dateidx).AddMinutes(oAppt.duration)
+                                    apptend = occurrencedates(dateidx).AddMinutes(oAppt.duration)
                                     enddaystr = apptend.Day
                                     endmonthstr = apptend.Month
                                     endyearstr = apptend.Year
-                                    startdaystr = strInfo(dateidx).Day
-                                    startmonthstr = strInfo(dateidx).Month
-                                    startyearstr = strInfo(dateidx).Year
+                                    startdaystr = occurrencedates(dateidx).Day
+                                    startmonthstr = occurrencedates(dateidx).Month
+                                    startyearstr = occurrencedates(dateidx).Year
                                     Select Case dateformat
                                         Case "0"
                                             enddatesym = endmonthstr & "/" & enddaystr & "/" & endyearstr

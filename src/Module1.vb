@@ -114,8 +114,8 @@ Module Module1
                 If Not pickfolder Then
                     ofolder = onamespace.pickfolder
                 Else
-                    If Not calendarimport Then ofolder = onamespace.getdefaultfolder(13)
-                    If calendarimport Then ofolder = onamespace.getdefaultfolder(9)
+                    If Not calendarimport Then ofolder = onamespace.getdefaultfolder(Outlook.OlDefaultFolders.olFolderTasks)
+                    If calendarimport Then ofolder = onamespace.getdefaultfolder(Outlook.OlDefaultFolders.olFolderCalendar)
                 End If
 
                 If ofolder.items.count < 1 Then
@@ -127,7 +127,7 @@ Module Module1
                         For itemidx = 1 To ofolder.items.count
                             ' Class 48 marks a task item. Other item kinds in the folder are
                             ' ignored here and in the import loop.
-                            If ofolder.items.item(itemidx).[class] = 48 Then itemcount += 1
+                            If ofolder.items.item(itemidx).[class] = Outlook.OlObjectClass.olTask Then itemcount += 1
                         Next
                         If itemcount = 0 Then
                             msgstr = "No tasks were found in the selected folder."
@@ -139,7 +139,7 @@ Module Module1
                         itemcount = 0
                         For itemidx = 1 To ofolder.items.count
                             ' Class 26 marks an appointment item.
-                            If ofolder.items.item(itemidx).[class] = 26 Then itemcount += 1
+                            If ofolder.items.item(itemidx).[class] = Outlook.OlObjectClass.olAppointment Then itemcount += 1
                         Next
                         If itemcount <> 0 Then Exit Do
                         msgstr = "No calendar appointments were found in the selected folder."
@@ -182,17 +182,17 @@ Module Module1
                     i = 1
                     For Each oTask In ofolder.Items
                         skipitem = False
-                        If oTask.[class] <> 48 Then Continue For
+                        If oTask.[class] <> Outlook.OlObjectClass.olTask Then Continue For
                         startval = oTask.startdate
                         duedateval = oTask.duedate
                         ' opt1 keeps only completed tasks (status 2 and 100 percent). opt2 keeps
                         ' only tasks that are neither.
                         If completedonly Then
-                            If oTask.status <> 2 Then skipitem = True
+                            If oTask.status <> Outlook.OlTaskStatus.olTaskComplete Then skipitem = True
                             If oTask.percentcomplete <> 100 Then skipitem = True
                         End If
                         If pendingonly Then
-                            If oTask.status = 2 Then skipitem = True
+                            If oTask.status = Outlook.OlTaskStatus.olTaskComplete Then skipitem = True
                             If oTask.percentcomplete = 100 Then skipitem = True
                         End If
                         ' opt3 drops tasks that start before userstart, using the due date when the
@@ -214,9 +214,9 @@ Module Module1
 
                         ' Importance 0, 1 and 2 map to column 1 values "4", "1" and "3". Any other
                         ' value leaves the cell empty.
-                        If oTask.importance = 0 Then .putcell(i, 1, "4")
-                        If oTask.importance = 1 Then .putcell(i, 1, "1")
-                        If oTask.importance = 2 Then .putcell(i, 1, "3")
+                        If oTask.importance = Outlook.OlImportance.olImportanceLow Then .putcell(i, 1, "4")
+                        If oTask.importance = Outlook.OlImportance.olImportanceNormal Then .putcell(i, 1, "1")
+                        If oTask.importance = Outlook.OlImportance.olImportanceHigh Then .putcell(i, 1, "3")
                         ' Column 11 gets status + 1, so status 0 is stored as 1.
                         .putcell(i, 11, oTask.status + 1)
                         .PutCell(i, 4, oTask.subject)
@@ -306,7 +306,7 @@ Module Module1
                     ' expansion pass below.
                     For Each oAppt In ofolder.items
                         skipitem = False
-                        If oAppt.[class] <> 26 Then Continue For
+                        If oAppt.[class] <> Outlook.OlObjectClass.olAppointment Then Continue For
                         startval = oAppt.start
                         duedateval = oAppt.[end]
                         If startval.Year < userstart.Year Then skipitem = True
@@ -457,7 +457,7 @@ Module Module1
                         Array.Clear(occurrencedates, 0, occurrencedates.Length)
                         recurcount = 1
                         skipitem = False
-                        If oAppt.[class] <> 26 Then Continue For
+                        If oAppt.[class] <> Outlook.OlObjectClass.olAppointment Then Continue For
                         If oAppt.isrecurring = True Then
                             orecpattern = oAppt.GetRecurrencePattern
                             If orecpattern.patternenddate < userstart Then skipitem = True
@@ -856,7 +856,7 @@ Module Module1
                         onewtask.save()
                         ' New tasks start in the default task folder and move only when the chosen
                         ' folder's name differs; the comparison is by name only.
-                        odefaultfolder = onamespace.getdefaultfolder(13)
+                        odefaultfolder = onamespace.getdefaultfolder(Outlook.OlDefaultFolders.olFolderTasks)
                         If ofolder.name <> odefaultfolder.name Then
                             onewtask.move(ofolder)
                         End If
@@ -892,7 +892,7 @@ Module Module1
                         onewtask.startdate = startstr
                         onewtask.duedate = endstr
                         onewtask.save()
-                        odefaultfolder = onamespace.getdefaultfolder(13)
+                        odefaultfolder = onamespace.getdefaultfolder(Outlook.OlDefaultFolders.olFolderTasks)
                         If ofolder.name <> odefaultfolder.name Then
                             onewtask.move(ofolder)
                         End If

@@ -21,7 +21,7 @@ Module Module1
         Dim status As Integer = 1
         Dim curdate As Date
         Dim dateformat, errstr As String
-        Dim i, intervalval As Integer
+        Dim i As Integer
         Dim oMilestones, oOutlook, oAppt As Object
         Dim duedateval As Date
         Dim onamespace As Object
@@ -506,8 +506,7 @@ Module Module1
                                     ' An interval below 1 is treated as 1 so the loop always
                                     ' advances.
                                     If orecpattern.interval < 1 Then
-                                        intervalval = 1
-                                        curdate = curdate.AddDays(intervalval)
+                                        curdate = curdate.AddDays(1)
                                     Else
                                         curdate = curdate.AddDays(orecpattern.interval)
                                     End If
@@ -562,8 +561,7 @@ Module Module1
                                         Loop
                                     End If
                                     If orecpattern.interval < 1 Then
-                                        intervalval = 1
-                                        curdate = curdate.AddDays(intervalval * 7)
+                                        curdate = curdate.AddDays(7)
                                     Else
                                         curdate = curdate.AddDays(orecpattern.interval * 7)
                                     End If
@@ -600,8 +598,7 @@ Module Module1
                                         End If
                                     End If
                                     If orecpattern.interval < 1 Then
-                                        intervalval = 1
-                                        curdate = curdate.AddMonths(intervalval)
+                                        curdate = curdate.AddMonths(1)
                                     Else
                                         curdate = curdate.AddMonths(orecpattern.interval)
                                     End If
@@ -649,8 +646,7 @@ Module Module1
                                         End If
                                     End If
                                     If orecpattern.interval < 1 Then
-                                        intervalval = 1
-                                        curdate = curdate.AddMonths(intervalval)
+                                        curdate = curdate.AddMonths(1)
                                     Else
                                         curdate = curdate.AddMonths(orecpattern.interval)
                                     End If
@@ -694,8 +690,7 @@ Module Module1
                                     ' Yearly steps are counted in months, so an interval below 1
                                     ' becomes 12, one year.
                                     If orecpattern.interval < 1 Then
-                                        intervalval = 12
-                                        curdate = curdate.AddMonths(intervalval)
+                                        curdate = curdate.AddMonths(12)
                                     Else
                                         curdate = curdate.AddMonths(orecpattern.interval)
                                     End If
@@ -740,8 +735,7 @@ Module Module1
                                         End If
                                     End If
                                     If orecpattern.interval < 1 Then
-                                        intervalval = 1
-                                        curdate = curdate.AddMonths(intervalval)
+                                        curdate = curdate.AddMonths(1)
                                     Else
                                         curdate = curdate.AddMonths(orecpattern.interval)
                                     End If

@@ -1056,16 +1056,16 @@ olexportproc:
             .refresh()
             .setstatusmessage("Initializing...")
             Dim numberoflines As Integer = .getnumberoflines()
-            Dim monkey As Integer
+            Dim numsymbols As Integer
             Dim strings As String
             Dim taskstartdate As DateTime
             Dim taskenddate As DateTime
             Dim taskpercent As Integer
             If summary = False Then
                 For x = 1 To numberoflines
-                    monkey = .getnumberofsymbolsinlinestring(x)
+                    numsymbols = .getnumberofsymbolsinlinestring(x)
                     ' Lines without symbols create no task.
-                    If monkey = 0 Then GoTo skipemptyline
+                    If numsymbols = 0 Then GoTo skipemptyline
                     taskstartdate = .gettaskstartdate(x)
                     taskenddate = .gettaskenddate(x)
                     taskpercent = .getpercentcomplete(x)
@@ -1080,9 +1080,9 @@ olexportproc:
 
                     ' A saved new task lands in the default Tasks folder. It is moved only when
                     ' the picked folder has a different name.
-                    Dim inboxname1 As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
+                    Dim defaulttaskfolder As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
 
-                    If olFolder.Name <> inboxname1.name Then
+                    If olFolder.Name <> defaulttaskfolder.name Then
 
                         newtask.move(olFolder)
 
@@ -1129,9 +1129,9 @@ skipemptyline:
                     newtask.duedate = endstring
                     newtask.save()
 
-                    Dim inboxname1 As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
+                    Dim defaulttaskfolder As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
 
-                    If olFolder.Name <> inboxname1.name Then
+                    If olFolder.Name <> defaulttaskfolder.name Then
 
                         newtask.move(olFolder)
 
@@ -1265,15 +1265,15 @@ Errhandler:
             .refresh()
             .setstatusmessage("Initializing...")
             Dim numberoflines As Integer = .getnumberoflines()
-            Dim monkey As Integer
+            Dim numsymbols As Integer
             Dim strings As String
             Dim taskstartdate As DateTime
             Dim taskenddate As DateTime
             Dim taskpercent As Integer
             If summary = False Then
                 For x = 1 To numberoflines
-                    monkey = .getnumberofsymbolsinlinestring(x)
-                    If monkey = 0 Then GoTo skipemptyline
+                    numsymbols = .getnumberofsymbolsinlinestring(x)
+                    If numsymbols = 0 Then GoTo skipemptyline
                     taskstartdate = .gettaskstartdate(x)
                     taskenddate = .gettaskenddate(x)
                     taskpercent = .getpercentcomplete(x)
@@ -1285,9 +1285,9 @@ Errhandler:
                     newtask.duedate = taskenddate
                     newtask.save()
 
-                    Dim inboxname1 As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
+                    Dim defaulttaskfolder As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
 
-                    If olFolder.Name <> inboxname1.name Then
+                    If olFolder.Name <> defaulttaskfolder.name Then
 
                         newtask.move(olFolder)
 
@@ -1328,9 +1328,9 @@ skipemptyline:
                     newtask.duedate = endstring
                     newtask.save()
 
-                    Dim inboxname1 As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
+                    Dim defaulttaskfolder As Object = olName.GetDefaultFolder(Microsoft.Office.Interop.Outlook.OlDefaultFolders.olFolderTasks)
 
-                    If olFolder.Name <> inboxname1.name Then
+                    If olFolder.Name <> defaulttaskfolder.name Then
 
                         newtask.move(olFolder)
 

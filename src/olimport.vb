@@ -489,7 +489,7 @@ calendarproc:
                     If olappt.Location = "" Then
                         .PutCell(n, 5, olappt.Subject)
                     Else
-                        .putcell(n, 5, CStr(olappt.Subject + " (" + olappt.Location + ")"))
+                        .putcell(n, 5, olappt.Subject + " (" + olappt.Location + ")")
                     End If
 
                     Dim arydt As DateTime
@@ -795,7 +795,6 @@ quick3bglabel:
                                 Dim loopyr As Integer
                                 Dim loopdays As Integer
                                 Dim loopnth As Integer = 0
-                                Dim currentdate As DateTime
                                 loopdate = olpattern.PatternStartDate
                                 GoTo quick3altcheck
 quick3altlabel:
@@ -811,7 +810,6 @@ quick3altlabel:
                                 End If
                                 loopmonth = loopdate.Month
                                 loopyr = loopdate.Year
-                                currentdate = loopdate.Date
                                 loopdays = DateTime.DaysInMonth(loopyr, loopmonth)
                                 For dayindex As Integer = 1 To loopdays
                                     If (bindays(loopdate.DayOfWeek) And olpattern.DayOfWeekMask) <> 0 Then
@@ -967,7 +965,6 @@ quick5check:
                             ' by the first pass.
                             n = .getlastusedline() + 1
                             For occurrence As Integer = 0 To scheduledates.Length - 1
-                                Dim occurrencestart As DateTime = scheduledates(occurrence)
                                 ' Because of the ReDim Preserve sizing, the array's last slot
                                 ' always holds DateTime.MinValue. This test keeps that slot from
                                 ' becoming a row.
@@ -975,7 +972,7 @@ quick5check:
                                     If olappt.Location = "" Then
                                         .PutCell(n, 4, olappt.Subject)
                                     Else
-                                        .putcell(n, 4, CStr(olappt.Subject + " (" + olappt.Location + ")"))
+                                        .putcell(n, 4, olappt.Subject + " (" + olappt.Location + ")")
                                     End If
                                     ' An occurrence ends at its start plus the appointment's
                                     ' Duration in minutes. An all-day appointment with Duration
@@ -1150,8 +1147,6 @@ skipemptyline1:
 Errhandler:
         ' Error 91 ends the program without a message.
         If Err.Number = 91 Then
-            Dim source As String = Err.Source
-            Dim descrip As String = Err.Description
             End
 
         ElseIf Err.Number = 287 Then
